@@ -45,9 +45,9 @@ Public Class HttpRequester
         End If
     End Sub
 
-    Public ReadOnly Property ErrorText() As HttpStatusCode
+    Public ReadOnly Property ErrorText() As String
         Get
-            Return CType(mvarerror, System.Net.HttpStatusCode)
+            Return mvarerror
         End Get
     End Property
 
@@ -64,9 +64,9 @@ Public Class HttpRequester
         End Get
     End Property
 
-    Public ReadOnly Property ContentType() As HttpStatusCode
+    Public ReadOnly Property ContentType() As String
         Get
-            Return CType(mvarcontenttype, HttpStatusCode)
+            Return mvarcontenttype
         End Get
     End Property
 
@@ -77,7 +77,7 @@ Public Class HttpRequester
 
     ' Make a http request
     Public Function PerformRequest(ByVal server As String, ByVal port As Short, ByVal project As String, ByVal fileName As String, ByVal postData As String, ByVal userName As String, ByVal userPassword As String) As Byte()
-        PerformRequest = PerformRequest(server, port, fileName, postData, userName, userPassword, False)
+        PerformRequest = PerformRequest(server, port, project, fileName, postData, userName, userPassword, False).Content
     End Function
 
     ' Make a http request

@@ -29,7 +29,7 @@ Public Class ImageMapCreator
 
 
     Public Function createImageMapWithAlt(ByVal mapElements As MapElement(), ByVal mapName As String, ByVal onMouseOver As String, ByVal onMouseOut As String, ByVal alt As String, ByVal defaultHref As String) As String
-        createImageMapWithAlt = createImageMapWithAlt(mapElements, mapName, onMouseOver, onMouseOut, "", defaultHref, False)
+        createImageMapWithAlt = createImageMapWithAlt(mapElements, mapName, onMouseOver, onMouseOut, alt, defaultHref, False)
     End Function
     Public Function createImageMapWithAlt(ByVal mapElements As MapElement(), ByVal mapName As String, ByVal onMouseOver As String, ByVal onMouseOut As String, ByVal alt As String, ByVal defaultHref As String, ByRef hasHighlight As Boolean) As String
 
@@ -186,7 +186,7 @@ Public Class ImageMapCreator
     Private Function escapeQuotes(ByVal original As String, ByVal escapeSingleQuotes As Boolean) As String
         Dim afterDouble As String = original.Replace("""", "&quot")
         If (escapeSingleQuotes) Then
-            Return afterDouble.Replace("'", "\\'")
+            Return afterDouble.Replace("'", "\'")
         Else
             Return afterDouble
         End If

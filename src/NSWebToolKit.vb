@@ -200,87 +200,11 @@ Public Class NSWebToolKit
 
             Dim source As String = ""
             If (applet) Then
-                source = SharedFunctions.LoadResourceString("Applet.html")
-                ' The chart bytes are read as UTF-16 text, so the RCDL must arrive in that
-                ' encoding. Apostrophes become &#39; before insertion.
-                Dim encodedImage As String = System.Text.Encoding.Unicode.GetString(chart.Image).Replace("'", "&#39;")
-                source = source.Replace(DefaultPageCreator.SRC_VAR, encodedImage)
                 If variables.Contains(APPLET_CODEBASE_VARIABLE) Then
-                    source = source.Replace(CODEBASE_VAR, variables(APPLET_CODEBASE_VARIABLE))
+                    source = getAppletSource(chart, variables(APPLET_CODEBASE_VARIABLE))
                 Else
-                    source = source.Replace(CODEBASE_VAR, "/classes")
+                    source = getAppletSource(chart, "/classes")
                 End If
-                ' The search covers the whole filled template, and the first keyword found in this
-                ' order wins. The match is case-sensitive, and if nothing matches the class
-                ' placeholder stays in the output.
-                If (source.IndexOf("BARCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFBarchartApp")
-                ElseIf (source.IndexOf("BOXCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFBoxchartApp")
-                ElseIf (source.IndexOf("BUBBLECHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFBubbleChartApp")
-                ElseIf (source.IndexOf("COMBOCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFComboChartApp")
-                ElseIf (source.IndexOf("CONTOURCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFContourChartApp")
-                ElseIf (source.IndexOf("DIAGRAM;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFDiagramApp")
-                ElseIf (source.IndexOf("DIALCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFDialChartApp")
-                ElseIf (source.IndexOf("LINECHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFLineChartApp")
-                ElseIf (source.IndexOf("PIECHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFPiechartApp")
-                ElseIf (source.IndexOf("POLARCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFPolarChartApp")
-                ElseIf (source.IndexOf("RADARCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFRadarChartApp")
-                ElseIf (source.IndexOf("STOCKCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFStockChartApp")
-                ElseIf (source.IndexOf("STRIPCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFStripChartApp")
-                ElseIf (source.IndexOf("TIMECHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFTimeChartApp")
-                ElseIf (source.IndexOf("XYCHART;") > -1) Then
-                    source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFXYChartApp")
-                End If
-
-                Dim start As Integer
-                Dim length As Integer
-                ' ChartSize = (400, 300); gives "400" for the width and " 300", with its leading
-                ' space, for the height. Here length holds the index of ")", not a length.
-                If source.IndexOf("ChartSize") > -1 Then
-                    start = source.IndexOf("ChartSize") + "ChartSize".Length
-                    start = source.IndexOf("=", start) + 1
-                    start = source.IndexOf("(", start) + 1
-                    length = source.IndexOf(")", start)
-                    Dim dims As String = source.Substring(start, length - start).Trim()
-                    Dim splitDims As String() = dims.Split(","c)
-                    If splitDims.Length > 0 Then
-                        source = source.Replace(DefaultPageCreator.WIDTH_VAR, splitDims(0))
-                    End If
-                    If splitDims.Length > 1 Then
-                        source = source.Replace(DefaultPageCreator.HEIGHT_VAR, splitDims(1))
-                    End If
-                End If
-                ' A placeholder that ChartSize has already replaced is gone, so ChartWidth and
-                ' ChartHeight only take effect when ChartSize is absent or gives fewer values.
-                ' ChartWidth = 500; gives "500".
-                If source.IndexOf("ChartWidth") > -1 Then
-                    start = source.IndexOf("ChartWidth") + "ChartWidth".Length
-                    start = source.IndexOf("=", start) + 1
-                    length = source.IndexOf(";", start)
-                    Dim width As String = source.Substring(start, length - start).Trim()
-                    source = source.Replace(DefaultPageCreator.WIDTH_VAR, width)
-                End If
-                If source.IndexOf("ChartHeight") > -1 Then
-                    start = source.IndexOf("ChartHeight") + "ChartHeight".Length
-                    start = source.IndexOf("=", start) + 1
-                    length = source.IndexOf(";", start)
-                    Dim height As String = source.Substring(start, length - start).Trim()
-                    source = source.Replace(DefaultPageCreator.HEIGHT_VAR, height)
-                End If
-
             Else
                 ' The image is kept in session under UniqueID, which the tag below puts in its
                 ' ?image= link. Outside a web request this fails, and the tag is still built.
@@ -321,5 +245,89 @@ Public Class NSWebToolKit
 
         End If
         Return html
+    End Function
+
+    ''' <summary>
+    ''' Fills Applet.html with the chart's RCDL text, the codebase, the applet class named by the
+    ''' chart keyword and the size from ChartSize, ChartWidth and ChartHeight.
+    ''' </summary>
+    Friend Shared Function getAppletSource(ByVal chart As ServerGeneratedImage, ByVal codebase As String) As String
+        Dim source As String = SharedFunctions.LoadResourceString("Applet.html")
+        ' The chart bytes are read as UTF-16 text, so the RCDL must arrive in that
+        ' encoding. Apostrophes become &#39; before insertion.
+        Dim encodedImage As String = System.Text.Encoding.Unicode.GetString(chart.Image).Replace("'", "&#39;")
+        source = source.Replace(DefaultPageCreator.SRC_VAR, encodedImage)
+        source = source.Replace(CODEBASE_VAR, codebase)
+        ' The search covers the whole filled template, and the first keyword found in this
+        ' order wins. The match is case-sensitive, and if nothing matches the class
+        ' placeholder stays in the output.
+        If (source.IndexOf("BARCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFBarchartApp")
+        ElseIf (source.IndexOf("BOXCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFBoxchartApp")
+        ElseIf (source.IndexOf("BUBBLECHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFBubbleChartApp")
+        ElseIf (source.IndexOf("COMBOCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFComboChartApp")
+        ElseIf (source.IndexOf("CONTOURCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFContourChartApp")
+        ElseIf (source.IndexOf("DIAGRAM;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFDiagramApp")
+        ElseIf (source.IndexOf("DIALCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFDialChartApp")
+        ElseIf (source.IndexOf("LINECHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFLineChartApp")
+        ElseIf (source.IndexOf("PIECHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFPiechartApp")
+        ElseIf (source.IndexOf("POLARCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFPolarChartApp")
+        ElseIf (source.IndexOf("RADARCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFRadarChartApp")
+        ElseIf (source.IndexOf("STOCKCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFStockChartApp")
+        ElseIf (source.IndexOf("STRIPCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFStripChartApp")
+        ElseIf (source.IndexOf("TIMECHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFTimeChartApp")
+        ElseIf (source.IndexOf("XYCHART;") > -1) Then
+            source = source.Replace(APPLET_CLASSNAME_VAR, "netcharts.apps.NFXYChartApp")
+        End If
+
+        Dim start As Integer
+        Dim length As Integer
+        ' ChartSize = (400, 300); gives "400" for the width and " 300", with its leading
+        ' space, for the height. Here length holds the index of ")", not a length.
+        If source.IndexOf("ChartSize") > -1 Then
+            start = source.IndexOf("ChartSize") + "ChartSize".Length
+            start = source.IndexOf("=", start) + 1
+            start = source.IndexOf("(", start) + 1
+            length = source.IndexOf(")", start)
+            Dim dims As String = source.Substring(start, length - start).Trim()
+            Dim splitDims As String() = dims.Split(","c)
+            If splitDims.Length > 0 Then
+                source = source.Replace(DefaultPageCreator.WIDTH_VAR, splitDims(0))
+            End If
+            If splitDims.Length > 1 Then
+                source = source.Replace(DefaultPageCreator.HEIGHT_VAR, splitDims(1))
+            End If
+        End If
+        ' A placeholder that ChartSize has already replaced is gone, so ChartWidth and
+        ' ChartHeight only take effect when ChartSize is absent or gives fewer values.
+        ' ChartWidth = 500; gives "500".
+        If source.IndexOf("ChartWidth") > -1 Then
+            start = source.IndexOf("ChartWidth") + "ChartWidth".Length
+            start = source.IndexOf("=", start) + 1
+            length = source.IndexOf(";", start)
+            Dim width As String = source.Substring(start, length - start).Trim()
+            source = source.Replace(DefaultPageCreator.WIDTH_VAR, width)
+        End If
+        If source.IndexOf("ChartHeight") > -1 Then
+            start = source.IndexOf("ChartHeight") + "ChartHeight".Length
+            start = source.IndexOf("=", start) + 1
+            length = source.IndexOf(";", start)
+            Dim height As String = source.Substring(start, length - start).Trim()
+            source = source.Replace(DefaultPageCreator.HEIGHT_VAR, height)
+        End If
+        Return source
     End Function
 End Class

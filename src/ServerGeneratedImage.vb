@@ -744,7 +744,7 @@ Imports System.Xml
     Private mvarDwellHighlight As FillBorder
     Private mvarLegendHighlight As FillBorder
     Private mvarZoom As FillBorder
-    Private mvardwellbordercolor As String
+    Private mvardwellbordercolor As String = ""
 #End Region
 
 End Class
