@@ -25,3 +25,44 @@ Public Class ToolKitSettings
         Registry.LocalMachine.DeleteSubKeyTree(KEY, False)
     End Sub
 End Class
+
+''' <summary>
+''' The chart server stand-in, started once in this process on a free port below 32768.
+''' </summary>
+Public Module StandIn
+    Private ReadOnly random As New Random()
+    Private running As ChartServer.ChartServer
+    Private runningPort As Short
+
+    Public ReadOnly Property Port As Short
+        Get
+            Start()
+            Return runningPort
+        End Get
+    End Property
+
+    Public ReadOnly Property Server As ChartServer.ChartServer
+        Get
+            Start()
+            Return running
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A toolkit of the kind given (NSToolKit or NSWebToolKit) that asks the stand-in.
+    ''' </summary>
+    Public Function ToolKit(Of T As NSToolKit)(Optional ByVal project As String = "examples") As T
+        Return CType(Activator.CreateInstance(GetType(T), project, "localhost", Port), T)
+    End Function
+
+    Private Sub Start()
+        While running Is Nothing
+            Dim candidate As Short = CShort(random.Next(20000, 32000))
+            Try
+                running = ChartServer.ChartServer.Start(candidate, ChartServer.ChartServer.DefaultProjectsFolder)
+                runningPort = candidate
+            Catch ex As Net.HttpListenerException
+            End Try
+        End While
+    End Sub
+End Module
