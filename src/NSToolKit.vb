@@ -1214,7 +1214,7 @@ Public Sub putDataCacheEntry(cacheKey As String, csv As String, delimiter As Str
         ' An empty project name is rejected before any request is sent.
         If projectName.Length = 0 Then
             logMessage("purgeImageCache: Invalid Project Name.")
-            Throw New NSToolKitException("putDataCacheEntry: Invalid NCXML.")
+            Throw New NSToolKitException("purgeImageCache: Invalid Project Name.")
         End If
 
         Dim hash As New Hashtable()

@@ -109,7 +109,7 @@ Public Class ChartJobTests
         Assert.NotEqual(0, StandIn.Server.CachedImages("examples"))
         kit.purgeImageCache("examples")
         Assert.Equal(0, StandIn.Server.CachedImages("examples"))
-        Assert.Throws(Of NSToolKitException)(Sub() kit.purgeImageCache(""))
+        Assert.Equal("purgeImageCache: Invalid Project Name.", Assert.Throws(Of NSToolKitException)(Sub() kit.purgeImageCache("")).Message)
 
         ' Without a name, the images of the request's own project (none, for the data cache page) go.
         Dim rootKit As NSToolKit = StandIn.ToolKit(Of NSToolKit)("")
