@@ -131,8 +131,18 @@ Public Class BarChart
     ''' The label of bar i, as the dwell label shows it.
     ''' </summary>
     Private Function Label(ByVal i As Integer) As String
-        Dim name As String = If(i < labels.Count, labels(i), "")
-        Return name & ": " & values(i).ToString(CultureInfo.InvariantCulture)
+        Return Name(i) & ": " & Value(i)
+    End Function
+
+    ''' <summary>
+    ''' The name of bar i, or an empty one.
+    ''' </summary>
+    Private Function Name(ByVal i As Integer) As String
+        Return If(i < labels.Count, labels(i), "")
+    End Function
+
+    Private Function Value(ByVal i As Integer) As String
+        Return values(i).ToString(CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -155,9 +165,8 @@ Public Class BarChart
             Dim rectangles As Rectangle() = Bars()
             For i As Integer = 0 To rectangles.Length - 1
                 Dim r As Rectangle = rectangles(i)
-                Dim name As String = If(i < labels.Count, labels(i), "")
                 sb.AppendFormat("<area shape=""rect"" coords=""{0},{1},{2},{3}"" href=""{4}"" label=""{5}"" selectedItemIndex=""{6}"" selectedItemParam=""{7}"" selectedItemLabels=""{8}"" />",
-                    r.Left, r.Top, r.Right, r.Bottom, Esc(Link(i)), Esc(Label(i)), i, Esc(name), Esc(name & "," & values(i).ToString(CultureInfo.InvariantCulture)))
+                    r.Left, r.Top, r.Right, r.Bottom, Esc(Link(i)), Esc(Label(i)), i, Esc(Name(i)), Esc(Name(i) & "," & Value(i)))
             Next
             sb.Append("</map>")
         End If
