@@ -147,9 +147,9 @@ Public Class DataConversion
                 sb.Append("<r>")
                 For j As Integer = array.GetLowerBound(1) To array.GetUpperBound(1)
                     sb.Append("<c v=" & Chr(34))
-                    ' Append(Object) writes the value's ToString. A Nothing cell appends nothing,
-                    ' giving v="".
-                    sb.Append(array(i, j))
+                    ' Convert.ToString gives the value's ToString, and "" for a Nothing cell, so
+                    ' that cell gives v="". The value is escaped for the attribute.
+                    sb.Append(SharedFunctions.XMLFormat(Convert.ToString(array(i, j))))
                     sb.Append(Chr(34) & " />")
                 Next
                 sb.Append("</r>")
@@ -809,7 +809,7 @@ Public Class DataConversion
                         sb.Append("<c v=" & Chr(34))
                         ' Quotes around a value holding the delimiter are removed before writing,
                         ' so a quoted b,c is stored as b,c.
-                        sb.Append(GetDelimitedValue(parts(j), delimiter))
+                        sb.Append(SharedFunctions.XMLFormat(GetDelimitedValue(parts(j), delimiter)))
                         sb.Append(Chr(34) & " />")
                     Next
                     sb.Append("</r>")
@@ -980,7 +980,7 @@ Public Class DataConversion
                 For i As Integer = 0 To dt.Columns.Count - 1
                     dcOne = dt.Columns(i)
                     sb.Append("<c v=" & Chr(34))
-                    sb.Append(dcOne.ColumnName)
+                    sb.Append(SharedFunctions.XMLFormat(dcOne.ColumnName))
                     sb.Append(Chr(34) & " />")
                 Next
                 sb.Append("</r>")
@@ -993,9 +993,9 @@ Public Class DataConversion
                 dr = dt.Rows(row)
                 For col As Integer = 0 To dt.Columns.Count - 1
                     sb.Append("<c v=" & Chr(34))
-                    ' Append(Object) writes the value's ToString. A DBNull cell gives an empty
-                    ' string, so the attribute becomes v="".
-                    sb.Append(dr(col))
+                    ' Convert.ToString gives the value's ToString. A DBNull cell gives an empty
+                    ' string, so the attribute becomes v="". The value is escaped for the attribute.
+                    sb.Append(SharedFunctions.XMLFormat(Convert.ToString(dr(col))))
                     sb.Append(Chr(34) & " />")
                 Next
                 sb.Append("</r>")

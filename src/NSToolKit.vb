@@ -1232,10 +1232,11 @@ Public Sub putDataCacheEntry(cacheKey As String, csv As String, delimiter As Str
     Public Sub purgeImageCache()
         logMessage("Entering purgeImageCache (Project Name)...")
        
-        ' No projectname variable is sent, but getReply still sends Me.Project with the
-        ' request.
+        ' The toolkit's own project is sent as projectname, because the /DATACACHE URL names
+        ' no project.
         Dim hash As New Hashtable()
         hash.Add("operation", "purgeimage")
+        hash.Add("projectname", Me.Project)
         
         Me.getServerReply("/DATACACHE", hash)
 

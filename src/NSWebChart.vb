@@ -390,11 +390,11 @@ Public Class NSWebChart
             Catch ex As NSToolKitException
                 output.WriteLine("<p>" & ex.Message & "</p><p>Please verify the chart information (including minimum chart size) and server availability.</p>")
             End Try
+        End If
 
-            ' Closes the wrapper div opened above.
-            If (positioned) Then
-                output.WriteLine("</div>")
-            End If
+        ' Closes the wrapper div opened above.
+        If (positioned) Then
+            output.WriteLine("</div>")
         End If
     End Sub
 

@@ -314,10 +314,10 @@ Public Class NSWebTable
                 ' Only toolkit errors are caught. Other exceptions propagate out of Render.
                 output.WriteLine("<p>" & ex.Message & "</p>")
             End Try
+        End If
 
-            If (positioned) Then
-                output.WriteLine("</div>")
-            End If
+        If (positioned) Then
+            output.WriteLine("</div>")
         End If
     End Sub
 

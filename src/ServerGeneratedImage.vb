@@ -237,6 +237,9 @@ Imports System.Xml
             End If
         End If
 
+        ' Index 0 is left as Nothing, and areas are stored from index 1 on. The array is made
+        ' for a document without a map element too, so that saveImage can write its empty map.
+        ReDim mvarmap(0)
         Dim mapNode As XmlNode = root.SelectSingleNode("map")
         If Not mapNode Is Nothing Then
             'Load the name
@@ -251,8 +254,6 @@ Imports System.Xml
 
             'Load the Areas
             Dim areaNodes As XmlNodeList = mapNode.SelectNodes("area")
-            ' Index 0 is left as Nothing, and areas are stored from index 1 on.
-            ReDim mvarmap(0)
             Dim intCount As Short = 0
             For Each areaNode As XmlNode In areaNodes
                 ' A bad area is logged and skipped rather than failing the whole load. Because

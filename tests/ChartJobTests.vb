@@ -44,7 +44,8 @@ Public Class ChartJobTests
         Assert.Equal("30", chart.Map(3).ShapeCoords.Split(","c)(1))
 
         Dim unmapped As ServerGeneratedImage = StandIn.ToolKit(Of NSToolKit)().getChart("bar.cdx", New Hashtable(), False)
-        Assert.Null(unmapped.Map)
+        ' Without its image map the chart still saves, and loads back with its image.
+        Assert.Equal(unmapped.Image, New ServerGeneratedImage(unmapped.saveImage()).Image)
     End Sub
 
     <Fact>
@@ -111,14 +112,14 @@ Public Class ChartJobTests
         Assert.Equal(0, StandIn.Server.CachedImages("examples"))
         Assert.Equal("purgeImageCache: Invalid Project Name.", Assert.Throws(Of NSToolKitException)(Sub() kit.purgeImageCache("")).Message)
 
-        ' Without a name, the images of the request's own project (none, for the data cache page) go.
+        ' Without a name, the images of the toolkit's own project go, and no other project's.
         Dim rootKit As NSToolKit = StandIn.ToolKit(Of NSToolKit)("")
         rootKit.saveChart("examples/bar.cdx", Path.Combine(folder, "bar.png"))
-        kit.getChart("bar.cdx")
-        Assert.NotEqual(0, StandIn.Server.CachedImages(""))
-        rootKit.purgeImageCache()
-        Assert.Equal(0, StandIn.Server.CachedImages(""))
+        kit.saveChart("bar.cdx", Path.Combine(folder, "bar.png"))
         Assert.NotEqual(0, StandIn.Server.CachedImages("examples"))
+        kit.purgeImageCache()
+        Assert.Equal(0, StandIn.Server.CachedImages("examples"))
+        Assert.NotEqual(0, StandIn.Server.CachedImages(""))
         Directory.Delete(folder, True)
     End Sub
 

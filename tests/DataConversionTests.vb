@@ -48,6 +48,12 @@ Public Class DataConversionTests
         Assert.Equal("Column 0", DataConversion.convertCSVToDataTable("a,b", False, "").Columns(0).ColumnName)
         Assert.Equal("a,", DataConversion.convertNCXMLToCSV(ncxml).Split(CChar(vbCr))(0))
         Assert.Null(DataConversion.convertNCXMLToArray("<nds />"))
+        ' Values and column names are escaped in NCXML, so they read back as they were.
+        Dim marked As Object(,) = {{"Ben & Jerry", "<b>"}, {"3", "'4'"}}
+        ncxml = DataConversion.convertArrayToNCXML(marked)
+        Assert.Equal(marked, DataConversion.convertNCXMLToArray(ncxml))
+        Assert.Equal(ncxml, DataConversion.convertCSVToNCXML(DataConversion.convertArrayToCSV(marked)))
+        Assert.Equal(ncxml, DataConversion.convertDataTableToNCXML(DataConversion.convertArrayToDataTable(marked, True), True))
     End Sub
 
     <Fact>

@@ -38,9 +38,11 @@ Public Class WebControlTests
         Dim control As NSWebChart = Chart()
         control.Server = "  "
         Assert.Equal("<p>Unable to generate chart.  No server specified.</p>", Rendered(control).Trim())
+        ' The wrapper div is closed on every branch.
         control = Chart()
         control.ChartFile = ""
-        Assert.Equal("<p>Unable to generate chart.  No chart template specified.</p>", Rendered(control).Trim())
+        control.Style("POSITION") = "absolute"
+        Assert.Matches("^<div style=""POSITION: absolute"">\s*<p>Unable to generate chart.  No chart template specified.</p>\s*</div>$", Rendered(control).Trim())
         ' A .cdl template keeps its name; a missing one is reported in the page.
         control = Chart()
         control.ChartFile = "missing.cdl"
@@ -93,7 +95,9 @@ Public Class WebControlTests
         Assert.Equal("sales.tbl", control.TableFile)
 
         Assert.Equal("<p>Unable to generate table.  No server specified.</p>", Rendered(New NSWebTable() With {.Server = "", .TableFile = "sales"}).Trim())
-        Assert.Equal("<p>Unable to generate table.  No table template specified.</p>", Rendered(New NSWebTable()).Trim())
+        Dim empty As New NSWebTable()
+        empty.Style("POSITION") = "absolute"
+        Assert.Matches("^<div style=""POSITION: absolute"">\s*<p>Unable to generate table.  No table template specified.</p>\s*</div>$", Rendered(empty).Trim())
         Assert.StartsWith("<p>NetCharts Server .NET Toolkit Error: ", Rendered(New NSWebTable() With {.Port = StandIn.Port, .Project = "examples", .TableFile = "missing"}))
     End Sub
 End Class
