@@ -184,7 +184,7 @@ Public Class ImageMapCreator
     End Function
 
     Private Function escapeQuotes(ByVal original As String, ByVal escapeSingleQuotes As Boolean) As String
-        Dim afterDouble As String = original.Replace("""", "&quot")
+        Dim afterDouble As String = original.Replace("""", "&quot;")
         If (escapeSingleQuotes) Then
             Return afterDouble.Replace("'", "\'")
         Else
