@@ -1023,9 +1023,9 @@ Public Class DataConversion
         ' follows it to the end of the line, that is, when it sits outside a quoted value. For
         ' a,"b,c",d split on a comma this gives a | "b,c" | d. The quotes stay on the middle part,
         ' and GetDelimitedValue strips them afterwards. An empty line splits into one empty
-        ' string.
+        ' string. The delimiter is escaped, so a pipe or a dot matches only itself.
         Dim pattern As String = _
-            delimiter & "(?=(?:[^" & Chr(34) & "]*" & Chr(34) & "[^" & Chr(34) & "]*" & Chr(34) & ")*(?![^" & _
+            Regex.Escape(delimiter) & "(?=(?:[^" & Chr(34) & "]*" & Chr(34) & "[^" & Chr(34) & "]*" & Chr(34) & ")*(?![^" & _
             Chr(34) & "]*" & Chr(34) & "))"
 
 

@@ -152,7 +152,15 @@ Public Class HttpRequester
 
 
         Dim httpResponseStream As New BinaryReader(httpRes.GetResponseStream)
-        Dim response As Byte() = httpResponseStream.ReadBytes(mvarcontentlength)
+        Dim response As Byte()
+        If mvarcontentlength < 0 Then
+            ' A reply without a Content-Length is read to its end.
+            Dim body As New MemoryStream()
+            httpResponseStream.BaseStream.CopyTo(body)
+            response = body.ToArray()
+        Else
+            response = httpResponseStream.ReadBytes(mvarcontentlength)
+        End If
         httpResponseStream.Close()
 
         'close the connection

@@ -35,7 +35,8 @@ Imports System.IO
             appender.Flush()
             appender.Close()
         End If
-
+        ' True when the entry was written.
+        Return LogFlag
     End Function
 
     Protected ReadOnly Property LogFlag() As Boolean

@@ -564,10 +564,8 @@ Public Class NSToolKit
         If Not variables.Contains("type") Then
             variables.Add("type", "PNG")
         End If
-        ' Hashtable.Add throws ArgumentException if the key is already present. A caller table
-        ' that already holds "assgi" or "drilldown" fails here. Reusing the same Hashtable for
-        ' a second getChart call fails the same way, because the first call left these keys in
-        ' it.
+        ' removeUndesiredParameters took "assgi" and "drilldown" out above, so Add finds neither,
+        ' even in a Hashtable reused from an earlier getChart call.
         variables.Add("assgi", "true")
         ' "drilldown" is sent only when an image map is wanted. The caller must not pass it
         ' when createImageMap is True.
@@ -695,9 +693,13 @@ Public Class NSToolKit
         Dim bw As BinaryWriter = New BinaryWriter(fs)
 
         ' The whole array is written in one call. An empty array leaves a zero-length file.
-        bw.Write(bytes)
-        bw.Close()
-        fs.Close()
+        ' The file is closed even when the write fails.
+        Try
+            bw.Write(bytes)
+        Finally
+            bw.Close()
+            fs.Close()
+        End Try
         logMessage("Leaving saveFile.")
         
         
@@ -812,16 +814,16 @@ Public Class NSToolKit
         If IsNothing(variables) Then
             variables = New Hashtable()
         End If
-        ' The caller's table must not already hold "cacheKey" or "tableDataSource"; Add throws
-        ' on a duplicate. Both keys stay in the caller's table afterwards.
-        variables.Add("cacheKey", cache_key)
+        ' Both keys are set over any earlier value, as left by a call that reused the table, and
+        ' stay in the caller's table afterwards.
+        variables("cacheKey") = cache_key
         ' The data must be in the cache before the table request, because the server reads it
         ' back through /DATACACHE.nds using cacheKey. Nothing here removes the entry; it is
         ' left to the 60-minute lifespan.
         Me.putDataCacheEntry(cache_key, tableData, 60)
 
         '2) Set the tableDataSource to our UDF that retrieves the data from the cache
-        variables.Add("tableDataSource", "/DATACACHE.nds")
+        variables("tableDataSource") = "/DATACACHE.nds"
 
         '3) Return the Html Page that holds the table
         Dim buf As String = Me.getTable(tableFile, variables)
@@ -1159,10 +1161,10 @@ Public Sub putDataCacheEntry(cacheKey As String, csv As String, delimiter As Str
         if IsNothing(variables) Then
             variables = New Hashtable()
         End If
-        ' Every NDS variant (array, table, CSV) passes through here. The caller's table must
-        ' not already hold "output", or Add throws ArgumentException. The key stays in the
-        ' caller's table afterwards.
-        variables.Add("output", "remote")
+        ' Every NDS variant (array, table, CSV) passes through here. "output" is set over any
+        ' value the caller's table holds, as one reused from an earlier call does. The key stays
+        ' in the caller's table afterwards.
+        variables("output") = "remote"
         Dim ncxml As String = Me.getServerReplyAsString(ndxFile, variables)
         logMessage("Leaving getNDSDataAsNCXML.")
         Return ncxml

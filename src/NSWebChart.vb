@@ -350,18 +350,17 @@ Public Class NSWebChart
             End If
 
             If Not Width.IsEmpty Then
-                ' Width.ToString gives a value like "450px", and dropping the last two characters
-                ' sends "450". Variables must not already hold "width" or "height", because
-                ' Hashtable.Add raises ArgumentException on a duplicate key.
-                _variables.Add("width", Width.ToString().Substring(0, Width.ToString().Length - 2))
+                ' Width.Value is the number without its unit, so "450px" sends "450". "width" and
+                ' "height" are set over the values an earlier render left in Variables.
+                _variables("width") = Width.Value.ToString()
             End If
             If Not Height.IsEmpty Then
-                _variables.Add("height", Height.ToString().Substring(0, Height.ToString().Length - 2))
+                _variables("height") = Height.Value.ToString()
             End If
 
 
-            'append .cdx extension if there is none on the ChartFile
-            If Not (ChartFile.EndsWith(".cdx") Or ChartFile.EndsWith(".cdl")) Then
+            'append .cdx extension if there is none on the ChartFile, matched in any case
+            If Not (ChartFile.EndsWith(".cdx", StringComparison.OrdinalIgnoreCase) Or ChartFile.EndsWith(".cdl", StringComparison.OrdinalIgnoreCase)) Then
                 ' This changes the ChartFile property itself, so "sales" becomes "sales.cdx" for
                 ' this and every later render. Names ending in ".cdl" are left as they are.
                 ChartFile = ChartFile + ".cdx"
@@ -404,7 +403,7 @@ End Class
 Public Class NSWebChartDesigner
     Inherits System.Web.UI.Design.ControlDesigner
 
-    Protected Sub New()
+    Public Sub New()
     End Sub
 
     ''' <summary>

@@ -290,22 +290,21 @@ Public Class NSWebTable
                     AddAttribute("height", Height.ToString(), gotOne, sb)
                 End If
 
-                ' Variables must not already contain these keys, because Hashtable.Add raises
-                ' ArgumentException on a duplicate. The control ID is sent as both the table name
-                ' and its ID.
-                _variables.Add("tableStyle", sb.ToString())
-                _variables.Add("tableName", ID)
-                _variables.Add("tableID", ID)
+                ' These keys are set over the values an earlier render left in Variables. The
+                ' control ID is sent as both the table name and its ID.
+                _variables("tableStyle") = sb.ToString()
+                _variables("tableName") = ID
+                _variables("tableID") = ID
 
                 ' The key is omitted entirely when ResolveStyles is False rather than sent as
                 ' "false".
                 If ResolveStyles Then
-                    _variables.Add("tableResolveStyles", "true")
+                    _variables("tableResolveStyles") = "true"
                 End If
 
                 ' This changes the TableFile property itself, so "sales" becomes "sales.tbl" for
-                ' later renders too.
-                If Not TableFile.EndsWith(".tbl") Then
+                ' later renders too. The extension is matched in any case.
+                If Not TableFile.EndsWith(".tbl", StringComparison.OrdinalIgnoreCase) Then
                     TableFile = TableFile + ".tbl"
                 End If
 
@@ -344,7 +343,7 @@ End Class
 Public Class NSWebTableDesigner
     Inherits ControlDesigner
 
-    Protected Sub New()
+    Public Sub New()
     End Sub
 
     ''' <summary>

@@ -91,7 +91,7 @@ End Class
         Me.loadPage(serializedServerGeneratedPage)
     End Sub
     Public Function setImageSourceTag(ByVal imageSourceTag As String) As Boolean
-        Dim src1, src2 As Short
+        Dim src1, src2 As Integer
         Dim srcName As String
 
         logMessage("Entering setImageSourceTag...  Using " & imageSourceTag)
@@ -102,20 +102,22 @@ End Class
             setImageSourceTag = False
             Exit Function
         End If
-        ' Positions are held in Short, so the tag must lie within the first 32767 characters;
-        ' past that, CType raises an OverflowException.
-        src1 = CType(mvarhtml.IndexOf("src="""), Short)
+        src1 = mvarhtml.IndexOf("src=""")
         If (src1 <> -1) Then
             ' Skips past src=" so the closing-quote search starts inside the value. For
             ' example, in <img src="a.png"> the match is at 5, the value starts at 10, the
             ' closing quote is at 15, and srcName is "a.png".
-            src1 = CType(src1 + "src=""".Length, Short)
-            src2 = CType(mvarhtml.IndexOf("""", src1), Short)
+            src1 = src1 + "src=""".Length
+            src2 = mvarhtml.IndexOf("""", src1)
             If (src2 <> -1) Then
-                srcName = mvarhtml.Substring(src1, CType(src2 - src1, Short))
+                srcName = mvarhtml.Substring(src1, src2 - src1)
                 ' Replace swaps every occurrence of the old source text anywhere in the HTML,
-                ' not only inside the first src attribute.
-                mvarhtml = mvarhtml.Replace(srcName, imageSourceTag)
+                ' not only inside the first src attribute. An empty source is filled in place.
+                If (srcName.Length = 0) Then
+                    mvarhtml = mvarhtml.Insert(src1, imageSourceTag)
+                Else
+                    mvarhtml = mvarhtml.Replace(srcName, imageSourceTag)
+                End If
                 setImageSourceTag = True
             Else
                 setImageSourceTag = False
@@ -136,7 +138,8 @@ End Class
         Try
             sbPage.Append("<?xml version=""1.0""?>")
             sbPage.Append("<server.chart>")
-            sbPage.Append("<html><![CDATA[" & mvarhtml & "]]></html>")
+            ' A "]]>" in the HTML is split across two CDATA sections, which load back as one text.
+            sbPage.Append("<html><![CDATA[" & mvarhtml.Replace("]]>", "]]]]><![CDATA[>") & "]]></html>")
             sbPage.Append("<image mimetype=""" & XMLFormat(mvarmimeType) & """")
             sbPage.Append(" chartFile=""" & XMLFormat(mvarchartFile) & """")
             sbPage.Append(" encoding=""" & XMLFormat(mvarencodingScheme) & """")
@@ -241,16 +244,15 @@ End Class
             Return String.Empty
         End If
         ' The match is exact and case-sensitive, so a body tag with attributes or in upper
-        ' case is not found, and an empty string is returned. As with setImageSourceTag,
-        ' positions must stay within the Short range.
-        Dim fragmentStart As Short = CType(mvarhtml.IndexOf("<body>"), Short)
-        Dim fragmentEnd As Short = -1
+        ' case is not found, and an empty string is returned.
+        Dim fragmentStart As Integer = mvarhtml.IndexOf("<body>")
+        Dim fragmentEnd As Integer = -1
         If fragmentStart <> -1 Then
             ' The end tag is searched only after the start tag. For example, in
             ' <html><body>X</body></html> the start is 6, the content begins at 12, the end
             ' tag is at 13, and the fragment is "X".
-            fragmentStart = CType(fragmentStart + "<body>".Length, Short)
-            fragmentEnd = CType(mvarhtml.IndexOf("</body>", fragmentStart), Short)
+            fragmentStart = fragmentStart + "<body>".Length
+            fragmentEnd = mvarhtml.IndexOf("</body>", fragmentStart)
         End If
         If fragmentStart = -1 Or fragmentEnd = -1 Then
             logMessage("Unable to determine the proper start or end of the fragment.")

@@ -191,9 +191,10 @@ Module SharedFunctions
                 regKey = Registry.Users
         End Select
 
+        Dim regLocation As RegistryKey = Nothing
         Try
             'open subkey
-            Dim regLocation As RegistryKey = regKey.OpenSubKey(Key)
+            regLocation = regKey.OpenSubKey(Key)
             'get value
             If Not regLocation Is Nothing And Not regLocation.GetValue(ValueName) Is Nothing Then
                 ValuePair = CType(regLocation.GetValue(ValueName), String)
@@ -201,6 +202,7 @@ Module SharedFunctions
         Catch ex As System.Exception
             ErrInfo = ex.Message
         Finally
+            If Not regLocation Is Nothing Then regLocation.Close()
         End Try
 
         RegValue = ValuePair

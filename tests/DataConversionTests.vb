@@ -36,6 +36,7 @@ Public Class DataConversionTests
         Assert.Equal("Region;Sales" & vbNewLine & "North;120" & vbNewLine & "South, East;80", csv)
         Assert.Equal("a;""b;c""", DataConversion.convertArrayToCSV(New Object(,) {{"a", "b;c"}}, ";"))
         Assert.Equal("b;c", DataConversion.convertCSVToArray("a;""b;c""", ";")(0, 1))
+        Assert.Equal(New Object(,) {{"a", "b|c", "d"}}, DataConversion.convertCSVToArray("a|""b|c""|d", "|"))
         ' An empty delimiter parses as a comma; blank lines are dropped from arrays and NCXML.
         Dim parsed As Object(,) = DataConversion.convertCSVToArray("x,""y,z""" & vbCrLf & vbCrLf & "1", "")
         Assert.Equal(New Object(,) {{"x", "y,z"}, {"1", Nothing}}, parsed)

@@ -23,6 +23,9 @@ Public Class DataJobTests
         Assert.Contains("<td style=""padding: 2px 6px"">Köln</td>", html)
         Assert.DoesNotContain("North", html)
         Assert.Equal("/DATACACHE.nds", variables("tableDataSource"))
+        ' The same variables serve a second table with other data.
+        data.Rows(0)(0) = "Bonn"
+        Assert.Contains(">Bonn</td>", kit.getTable("sales.tbl", data, variables))
     End Sub
 
     <Fact>
@@ -71,8 +74,8 @@ Public Class DataJobTests
         Assert.Equal("Sales", table.TableName)
         Assert.Equal("80", table.Rows(1)("Sales"))
         Assert.Equal("Region", kit.getNDSData("sales.ndx").Rows(0)("C1"))
-        ' "output" is the toolkit's own key.
-        Assert.Throws(Of ArgumentException)(Function() kit.getNDSDataAsNCXML("sales.ndx", New Hashtable From {{"output", "local"}}))
+        ' "output" is the toolkit's own key, so a table that holds it, as one reused for a second request does, still gives NCXML.
+        Assert.Equal(SALES_NCXML, kit.getNDSDataAsNCXML("sales.ndx", New Hashtable From {{"output", "local"}}))
     End Sub
 
     <Fact>
@@ -91,6 +94,21 @@ Public Class DataJobTests
         Assert.Equal(CLng(expected.Length), requester.ContentLength)
         Assert.Equal("", requester.ErrorText)
         Assert.Equal(Encoding.UTF8.GetBytes(expected), requester.PerformRequest("localhost", StandIn.Port, "examples", "sales.ndx", "", "user", "secret"))
+
+        ' A reply without a Content-Length is read to its end.
+        Dim plain As Net.Sockets.TcpListener = StandIn.LoopbackListener()
+        Threading.Tasks.Task.Run(Sub()
+                                     Using client As Net.Sockets.TcpClient = plain.AcceptTcpClient(), stream As Net.Sockets.NetworkStream = client.GetStream()
+                                         Dim request As New StreamReader(stream)
+                                         While request.ReadLine() <> ""
+                                         End While
+                                         Dim answer As Byte() = Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & expected)
+                                         stream.Write(answer, 0, answer.Length)
+                                     End Using
+                                 End Sub)
+        Assert.Equal(Encoding.ASCII.GetBytes(expected), requester.PerformRequest("localhost", CType(plain.LocalEndpoint, Net.IPEndPoint).Port, "examples", "sales.ndx", ""))
+        Assert.Equal(-1L, requester.ContentLength)
+        plain.Stop()
     End Sub
 
     <Fact>

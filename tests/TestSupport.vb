@@ -55,6 +55,21 @@ Public Module StandIn
         Return CType(Activator.CreateInstance(GetType(T), project, "localhost", Port), T)
     End Function
 
+    ''' <summary>
+    ''' A TcpListener started on a free loopback port below 32768.
+    ''' </summary>
+    Public Function LoopbackListener() As Net.Sockets.TcpListener
+        While True
+            Try
+                Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, random.Next(20000, 32000))
+                listener.Start()
+                Return listener
+            Catch ex As Net.Sockets.SocketException
+            End Try
+        End While
+        Return Nothing
+    End Function
+
     Private Sub Start()
         While running Is Nothing
             Dim candidate As Short = CShort(random.Next(20000, 32000))

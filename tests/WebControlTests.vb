@@ -22,6 +22,8 @@ Public Class WebControlTests
         Assert.Matches("<img src=""/getncsimage.aspx\?image=(Server-[-0-9a-f]+)"" usemap=""#\1"" width=""400"" height=""300"" alt=""Sales by quarter""", html)
         Assert.Contains(".showLabel(this,'Q3: 150');", html)
         Assert.Equal("bar.cdx", control.ChartFile)
+        ' A second render, as on a postback, shows the chart again.
+        Assert.Contains(".showLabel(this,'Q3: 150');", Rendered(control))
 
         ' Without active labels only the image tag is written.
         control = Chart()
@@ -81,6 +83,8 @@ Public Class WebControlTests
         Assert.StartsWith("<table id=""SalesTable"" name=""SalesTable"" style=""border-bottom-style: solid; border-top-style: solid; border-right-style: solid; border-left-style: solid; border-bottom-width: 1px; border-top-width: 1px; border-right-width: 1px; border-left-width: 1px; background-color: rgb(238, 244, 250); font-weight: bold; text-decoration: underline; width: 200px"">", html)
         Assert.Contains("<tr><td style=""padding: 2px 6px"">North</td><td style=""padding: 2px 6px"">120</td></tr>", html)
         Assert.Equal("sales.tbl", control.TableFile)
+        ' A second render, as on a postback, shows the same table.
+        Assert.Equal(html, Rendered(control))
     End Sub
 
     <Fact>

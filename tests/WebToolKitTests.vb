@@ -69,18 +69,8 @@ Public Class WebToolKitTests
         End Using
 
         ' A server that takes the request and never answers is given up after the timeout.
-        Dim silent As TcpListener = Nothing
-        Dim port As Short
-        Dim random As New Random()
-        While silent Is Nothing
-            port = CShort(random.Next(20000, 32000))
-            Try
-                silent = New TcpListener(IPAddress.Loopback, port)
-                silent.Start()
-            Catch ex As SocketException
-                silent = Nothing
-            End Try
-        End While
+        Dim silent As TcpListener = StandIn.LoopbackListener()
+        Dim port As Short = CShort(CType(silent.LocalEndpoint, IPEndPoint).Port)
         Try
             Using New ToolKitSettings("timeout", "5")
                 Dim watch As Stopwatch = Stopwatch.StartNew()
