@@ -268,16 +268,16 @@ Public Class DataConversion
             'Walk the NCXML and transfer to the CSV text...
             sbCSV = New StringBuilder
             Dim xmlRoot As XmlElement = xmlDoc.DocumentElement
-            Dim non1 As XmlNodeList
-            Dim non2 As XmlNodeList
-            Dim nod1 As XmlNode
-            Dim nod2 As XmlNode
+            Dim rowNodes As XmlNodeList
+            Dim cellNodes As XmlNodeList
+            Dim rowNode As XmlNode
+            Dim cellNode As XmlNode
             Dim attColl As XmlNamedNodeMap
             Dim cellValue As String
             Dim nodItem As XmlNode
             Dim row As Integer
             Dim col As Integer
-            Dim nod1ListTotal As Integer
+            Dim rowNodeTotal As Integer
 
             'get the "data" node...
             Dim xmlNodeData As XmlNode = xmlRoot.SelectSingleNode("data")
@@ -287,15 +287,15 @@ Public Class DataConversion
 
                 ' Only r elements directly under the data child of the root element are read. If
                 ' there is no data node, the result is an empty string.
-                non1 = xmlNodeData.SelectNodes("r")
-                nod1ListTotal = non1.Count
+                rowNodes = xmlNodeData.SelectNodes("r")
+                rowNodeTotal = rowNodes.Count
                 row = 1
-                For Each nod1 In non1
-                    non2 = nod1.SelectNodes("c")
+                For Each rowNode In rowNodes
+                    cellNodes = rowNode.SelectNodes("c")
                     col = 1
-                    For Each nod2 In non2
+                    For Each cellNode In cellNodes
                         cellValue = ""
-                        attColl = nod2.Attributes
+                        attColl = cellNode.Attributes
                         ' A cell without a v attribute is written as an empty field, so the cells
                         ' after it keep their column positions.
                         If (attColl IsNot Nothing) Then
@@ -320,7 +320,7 @@ Public Class DataConversion
                     Next
                     ' Rows may have different cell counts, and each is written as it stands. A
                     ' line break follows every row except the last.
-                    If (row < nod1ListTotal) Then
+                    If (row < rowNodeTotal) Then
                         sbCSV.Append(vbNewLine)
                     End If
                     row = row + 1
@@ -394,15 +394,15 @@ Public Class DataConversion
             dtOut = New System.Data.DataTable(tableName)
 
             'Iterate through the columns coming in and add them to the internal table structure...
-            Dim non1 As XmlNodeList
-            Dim non2 As XmlNodeList
+            Dim rowNodes As XmlNodeList
+            Dim cellNodes As XmlNodeList
             Dim dcCol As System.Data.DataColumn
             Dim attColl As XmlNamedNodeMap
             Dim nodItem As XmlNode
             Dim columnName As String
-            Dim nod1 As XmlNode
-            Dim nod2 As XmlNode
-            Dim nod1ListTotal As Integer
+            Dim rowNode As XmlNode
+            Dim cellNode As XmlNode
+            Dim rowNodeTotal As Integer
             Dim col As Integer
 
             'get the "data" node...
@@ -413,24 +413,24 @@ Public Class DataConversion
             If (xmlNodeData IsNot Nothing) Then
 
                 'get the rows within the data node...
-                non1 = xmlNodeData.SelectNodes("r")
-                nod1ListTotal = non1.Count
+                rowNodes = xmlNodeData.SelectNodes("r")
+                rowNodeTotal = rowNodes.Count
                 Dim row As Integer = 1
 
                 'if we have at least one row, get the first row's columns to establish the columns in the datatable...
-                If (nod1ListTotal > 0) Then
+                If (rowNodeTotal > 0) Then
                     ' The first r element alone fixes the column set. A later row with more c
                     ' elements fails on drRow(col) and is wrapped as NSToolKitException. A shorter
                     ' row leaves its trailing cells as DBNull.
-                    nod1 = non1.Item(0)
-                    non2 = nod1.SelectNodes("c")
+                    rowNode = rowNodes.Item(0)
+                    cellNodes = rowNode.SelectNodes("c")
                     col = 0
                     If (firstRowIsColumnNames) Then
-                        For Each nod2 In non2
+                        For Each cellNode In cellNodes
 
                             'read the column name...
                             columnName = ""
-                            attColl = nod2.Attributes
+                            attColl = cellNode.Attributes
                             If (attColl IsNot Nothing) Then
                                 nodItem = attColl.GetNamedItem("v")
                                 If (nodItem IsNot Nothing) Then
@@ -455,7 +455,7 @@ Public Class DataConversion
                             col = col + 1
                         Next
                     Else
-                        For col = 1 To non2.Count
+                        For col = 1 To cellNodes.Count
 
                             ' Create a new DataColumn, set its DataType, ColumnName and add it to the table.
                             dcCol = New System.Data.DataColumn
@@ -474,16 +474,16 @@ Public Class DataConversion
 
                 'Add the rows to the table...
                 Dim drRow As System.Data.DataRow
-                For Each nod1 In non1
+                For Each rowNode In rowNodes
                     ' The row counter starts at 1, so this skips only the first r element, the one
                     ' already used for the names.
                     If Not ((row = 1) And (firstRowIsColumnNames = True)) Then
 
-                        non2 = nod1.SelectNodes("c")
+                        cellNodes = rowNode.SelectNodes("c")
                         col = 0
                         drRow = dtOut.NewRow()
-                        For Each nod2 In non2
-                            attColl = nod2.Attributes
+                        For Each cellNode In cellNodes
+                            attColl = cellNode.Attributes
                             If (attColl IsNot Nothing) Then
                                 nodItem = attColl.GetNamedItem("v")
                                 ' A cell without a v attribute is left as DBNull rather than an
@@ -535,8 +535,8 @@ Public Class DataConversion
             Dim xmlRoot As XmlElement = xmlDoc.DocumentElement
 
             'figure out the dimensions of the array...
-            Dim non1 As XmlNodeList
-            Dim non2 As XmlNodeList
+            Dim rowNodes As XmlNodeList
+            Dim cellNodes As XmlNodeList
             Dim lastRow As Integer
             Dim lastCol As Integer
 
@@ -546,21 +546,21 @@ Public Class DataConversion
             'iterate through rows...
             If (xmlNodeData IsNot Nothing) Then
 
-                non1 = xmlNodeData.SelectNodes("r")
+                rowNodes = xmlNodeData.SelectNodes("r")
                 ' With no r elements, lastRow is -1, and the ReDim below then makes an array with
                 ' no rows.
-                lastRow = non1.Count - 1
+                lastRow = rowNodes.Count - 1
                 ' lastCol starts at 0, so the array is at least one column wide even when rows
                 ' have no c elements. It grows to fit the widest row.
                 lastCol = 0
-                Dim nod1 As XmlNode
-                For Each nod1 In non1
-                    non2 = nod1.SelectNodes("c")
-                    lastCol = IIf(non2.Count - 1 > lastCol, non2.Count - 1, lastCol)
+                Dim rowNode As XmlNode
+                For Each rowNode In rowNodes
+                    cellNodes = rowNode.SelectNodes("c")
+                    lastCol = IIf(cellNodes.Count - 1 > lastCol, cellNodes.Count - 1, lastCol)
                 Next
 
                 'create the array...
-                Dim nod2 As XmlNode
+                Dim cellNode As XmlNode
                 Dim attColl As XmlNamedNodeMap
                 Dim row As Integer = 0
                 Dim col As Integer
@@ -568,11 +568,11 @@ Public Class DataConversion
                 ' Cells past the end of a shorter row, and cells without a v attribute, stay
                 ' Nothing.
                 ReDim retArray(lastRow, lastCol)
-                For Each nod1 In non1
-                    non2 = nod1.SelectNodes("c")
+                For Each rowNode In rowNodes
+                    cellNodes = rowNode.SelectNodes("c")
                     col = 0
-                    For Each nod2 In non2
-                        attColl = nod2.Attributes
+                    For Each cellNode In cellNodes
+                        attColl = cellNode.Attributes
                         If (attColl IsNot Nothing) Then
                             nodItem = attColl.GetNamedItem("v")
                             If (nodItem IsNot Nothing) Then
