@@ -40,11 +40,11 @@ Imports System.Xml
             strSave.Append("<?xml version=""1.0"" ?>")
             strSave.Append("<server.chart>")
 
-            Dim strTemp = serializeMap()
-            strSave.Append(strTemp)
+            Dim strMap = serializeMap()
+            strSave.Append(strMap)
             ' When this branch is taken, no image element is written, and loadImage will then
             ' fail with "No image found".
-            If Not strTemp.StartsWith("<error>") Then
+            If Not strMap.StartsWith("<error>") Then
                 strSave.Append("<image mimetype=""" & SharedFunctions.XMLFormat(mvarmimeType) & """")
                 strSave.Append(" chartFile=""" & SharedFunctions.XMLFormat(mvarchartFile) & """")
                 strSave.Append(" width=""" & SharedFunctions.XMLFormat(CStr(mvarimageWidth)) & """")
@@ -260,12 +260,8 @@ Imports System.Xml
                 ' intCount is counted inside this block, an overflow of the Short past 32767
                 ' areas also drops each further area instead of throwing.
                 Try
-                    ' These locals do not hold what their names say: strTooltip takes target,
-                    ' strSaveTitle takes selectedItemParam, strKey takes selectedItemLabels,
-                    ' intsaveGraph takes selectedItemIndex, strDwellHighlight takes
-                    ' highlightClass and strHighlightClass takes path.
-                    Dim strLabel As String = "", strTooltip As String = "", strURL As String = "", strKey As String = "", strSaveTitle As String = "", intsaveGraph As Short = -1
-                    Dim strDwellHighlight As String = "dwellHighlight", strHighlightClass As String = ""
+                    Dim strLabel As String = "", strTarget As String = "", strURL As String = "", strSelectedItemLabels As String = "", strSelectedItemParam As String = "", intSelectedItemIndex As Short = -1
+                    Dim strHighlightClass As String = "dwellHighlight", strHighlightPath As String = ""
 
                     Dim areaAttributes = areaNode.Attributes
                     If areaAttributes Is Nothing Then
@@ -297,50 +293,50 @@ Imports System.Xml
 
                     Dim targetNode As XmlNode = areaAttributes.GetNamedItem("target")
                     If Not targetNode Is Nothing Then
-                        strTooltip = targetNode.Value
+                        strTarget = targetNode.Value
                     End If
 
                     Dim selectedItemParam As XmlNode = areaAttributes.GetNamedItem("selectedItemParam")
                     If Not selectedItemParam Is Nothing Then
-                        strSaveTitle = selectedItemParam.Value
+                        strSelectedItemParam = selectedItemParam.Value
                     End If
 
                     Dim selectedItemLabels As XmlNode = areaAttributes.GetNamedItem("selectedItemLabels")
                     If Not selectedItemLabels Is Nothing Then
-                        strKey = selectedItemLabels.Value
+                        strSelectedItemLabels = selectedItemLabels.Value
                     End If
 
                     Dim selectedItemIndex As XmlNode = areaAttributes.GetNamedItem("selectedItemIndex")
                     If Not selectedItemIndex Is Nothing Then
                         ' An index that is not a Short throws here, and the area is skipped. A
                         ' missing index stays -1 and is stored as "-1".
-                        intsaveGraph = CShort(selectedItemIndex.Value)
+                        intSelectedItemIndex = CShort(selectedItemIndex.Value)
                     End If
 
                     Dim classNode As XmlNode = areaAttributes.GetNamedItem("highlightClass")
                     If Not classNode Is Nothing Then
-                        strDwellHighlight = classNode.Value
+                        strHighlightClass = classNode.Value
                     End If
 
                     Dim pathNode As XmlNode = areaAttributes.GetNamedItem("path")
                     If Not pathNode Is Nothing Then
-                        strHighlightClass = pathNode.Value
+                        strHighlightPath = pathNode.Value
                     End If
 
                     Dim m As New MapElement
                     With m
                         .Label = strLabel
-                        .Target = strTooltip
+                        .Target = strTarget
                         .URL = strURL
-                        .SelectedItemIndex = CStr(intsaveGraph)
-                        .SelectedItemParam = strSaveTitle
-                        .SelectedItemLabels = strKey
+                        .SelectedItemIndex = CStr(intSelectedItemIndex)
+                        .SelectedItemParam = strSelectedItemParam
+                        .SelectedItemLabels = strSelectedItemLabels
                         .ShapeCoords = coordsNode.Value
                         .ShapeType = shapeNode.Value
                         ' The highlight class defaults to "dwellHighlight" when the attribute
                         ' is absent.
-                        .HighlightClass = strDwellHighlight
-                        .HighlightPath = strHighlightClass
+                        .HighlightClass = strHighlightClass
+                        .HighlightPath = strHighlightPath
                     End With
                     ' The counter only advances once the element is fully built, so a skipped
                     ' area leaves no empty slot in the array.
