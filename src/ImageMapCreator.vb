@@ -46,7 +46,7 @@ Public Class ImageMapCreator
 
     Private Function addArea(ByVal area As MapElement, ByVal onMouseOver As String, ByVal onMouseOut As String, ByVal alt As String, ByVal defaultHref As String, ByVal mapName As String, ByVal hasHighlight As Boolean) As String
 
-        Dim str As String
+        Dim pathStr As String
         Dim areaStr As String
         Dim hrefStr As String
         Dim targetStr As String
@@ -63,7 +63,7 @@ Public Class ImageMapCreator
         hrefStr = getHref(area, defaultHref)
 
         targetStr = ""
-        str = ""
+        pathStr = ""
 
         If (area.Target.Length > 0) Then
             targetStr = " target=""" & HtmlAttributeEncode(area.Target) & """"
@@ -73,7 +73,7 @@ Public Class ImageMapCreator
             Dim highlightClassStr As String = escapeQuotes(area.HighlightClass, True)
             onMouseOver = "RasterConfigs['" & mapName & "'].highlight(this,'" & highlightClassStr & "');" & onMouseOver
             onMouseOut = "RasterConfigs['" & mapName & "'].removeHighlight(this,'" & highlightClassStr & "');" & onMouseOut
-            str = " path=""" & HtmlAttributeEncode(area.HighlightPath) & """ "
+            pathStr = " path=""" & HtmlAttributeEncode(area.HighlightPath) & """ "
         End If
         'end do href
 
@@ -92,7 +92,7 @@ Public Class ImageMapCreator
         'end alt
 
         'construct and return
-        Return areaStr + hrefStr + targetStr + onMouseOverStr + onMouseOutStr + altStr + titleStr + str + "/>"
+        Return areaStr + hrefStr + targetStr + onMouseOverStr + onMouseOutStr + altStr + titleStr + pathStr + "/>"
     End Function
 
     Private Function getHref(ByVal area As MapElement, ByVal defaultHref As String) As String
@@ -151,29 +151,29 @@ Public Class ImageMapCreator
 
             Dim eventHandleTemp As String = ""
             Dim hrefTemp As String = ""
+            Dim labelTemp As String = ""
             Dim labelsTemp As String = ""
-            Dim secondTemp As String = ""
 
             Dim targetTemp As String = ""
             Dim paramTemp As String = ""
             Dim indexTemp As String = ""
 
-            'first escape out the quotes in the labels
-            If (area.Label.Length > 0) Then labelsTemp = escapeQuotes(area.Label, True)
+            'first escape out the quotes in the label
+            If (area.Label.Length > 0) Then labelTemp = escapeQuotes(area.Label, True)
 
             'if they have a URL then pop it into the hrefTemp
             If area.URL.Length > 0 Then hrefTemp = HTMLFormat(area.URL)
             If area.Target.Length > 0 Then targetTemp = escapeQuotes(area.Target, True)
             If area.SelectedItemParam.Length > 0 Then paramTemp = escapeQuotes(area.SelectedItemParam, True)
-            If area.SelectedItemLabels.Length > 0 Then secondTemp = escapeQuotes(area.SelectedItemLabels, True)
+            If area.SelectedItemLabels.Length > 0 Then labelsTemp = escapeQuotes(area.SelectedItemLabels, True)
 
             If area.SelectedItemIndex.Length > 0 Then indexTemp = escapeQuotes(area.SelectedItemIndex, True)
 
-            eventHandleTemp = eventHandle.Replace(LABEL_REPLACE, labelsTemp)
+            eventHandleTemp = eventHandle.Replace(LABEL_REPLACE, labelTemp)
             eventHandleTemp = eventHandleTemp.Replace(HREF_REPLACE, hrefTemp)
             eventHandleTemp = eventHandleTemp.Replace(TARGET_REPLACE, targetTemp)
             eventHandleTemp = eventHandleTemp.Replace(PARAM_REPLACE, paramTemp)
-            eventHandleTemp = eventHandleTemp.Replace(LABELS_REPLACE, secondTemp)
+            eventHandleTemp = eventHandleTemp.Replace(LABELS_REPLACE, labelsTemp)
             eventHandleTemp = eventHandleTemp.Replace(INDEX_REPLACE, indexTemp)
 
             str = " " + controlName + "=" + """" + eventHandleTemp + """"
