@@ -240,17 +240,17 @@ Public Class NSWebTable
                     End If
 
                     If Not BorderColor.IsEmpty Then
-                        AddAttribute("border-bottom-color", SharedFunctions.GetRBGString(BorderColor), gotOne, sb)
-                        AddAttribute("border-top-color", SharedFunctions.GetRBGString(BorderColor), gotOne, sb)
-                        AddAttribute("border-right-color", SharedFunctions.GetRBGString(BorderColor), gotOne, sb)
-                        AddAttribute("border-left-color", SharedFunctions.GetRBGString(BorderColor), gotOne, sb)
+                        AddAttribute("border-bottom-color", SharedFunctions.GetRGBString(BorderColor), gotOne, sb)
+                        AddAttribute("border-top-color", SharedFunctions.GetRGBString(BorderColor), gotOne, sb)
+                        AddAttribute("border-right-color", SharedFunctions.GetRGBString(BorderColor), gotOne, sb)
+                        AddAttribute("border-left-color", SharedFunctions.GetRGBString(BorderColor), gotOne, sb)
                     End If
 
                     gotOne = True
                 End If
 
                 If Not BackColor.IsEmpty Then
-                    AddAttribute("background-color", SharedFunctions.GetRBGString(BackColor), gotOne, sb)
+                    AddAttribute("background-color", SharedFunctions.GetRGBString(BackColor), gotOne, sb)
                 End If
 
                 ' An empty name means no font family was chosen, so none is emitted.

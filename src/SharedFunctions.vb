@@ -50,15 +50,15 @@ Module SharedFunctions
                 original = original.Remove(0, 1)
             End If
             Dim splits As String() = original.Split("/"c)
-            Dim arrr As String
+            Dim segment As String
             Dim firstTime As Boolean = True
-            For Each arrr In splits
+            For Each segment In splits
                 If Not (firstTime) Then
                     encoded.Append("/")
                 Else
                     firstTime = False
                 End If
-                encoded.Append(UrlEncode(arrr))
+                encoded.Append(UrlEncode(segment))
 
             Next
             encoded.Append(replace)
@@ -151,7 +151,7 @@ Module SharedFunctions
 
     End Function
 
-    Public Function GetRBGString(ByVal color As Color) As String
+    Public Function GetRGBString(ByVal color As Color) As String
         If color.Equals(System.Drawing.Color.Empty) Then
             Return ""
         End If
