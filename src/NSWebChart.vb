@@ -149,7 +149,7 @@ Public Class NSWebChart
         If val.Length > 0 Then
             Port = Convert.ToInt32(val)
         Else
-            Port = 8001
+            Port = HttpRequester.NETCHARTS_SERVER_DEFAULT_PORT
         End If
     End Sub
 

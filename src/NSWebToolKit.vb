@@ -118,9 +118,9 @@ Public Class NSWebToolKit
         End If
 
         Dim page As String
-        ' With an ErrorType of 1 and a caller-supplied message, that message is returned verbatim
-        ' in place of any chart HTML.
-        If chart.ErrorType = 1 And Not noDataMessage Is Nothing Then
+        ' With an ErrorType of ERROR_NO_DATA and a caller-supplied message, that message is
+        ' returned verbatim in place of any chart HTML.
+        If chart.ErrorType = ServerGeneratedImage.ERROR_NO_DATA And Not noDataMessage Is Nothing Then
             page = noDataMessage
         Else
             If applet Then
@@ -193,7 +193,7 @@ Public Class NSWebToolKit
 
         Dim html As String
 
-        If chart.ErrorType = 1 And Not noDataMessage Is Nothing Then
+        If chart.ErrorType = ServerGeneratedImage.ERROR_NO_DATA And Not noDataMessage Is Nothing Then
             html = noDataMessage
         Else
             logMessage("Creating chart image tag.")

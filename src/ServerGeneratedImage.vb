@@ -8,7 +8,7 @@ Imports System.Xml
     Inherits Loggable
 
     Private mvarerror As String = ""
-    Private mvarerrorType As Integer = 0
+    Private mvarerrorType As Integer = ERROR_SUCCESS
 
     ''' <summary>
     ''' The ERROR_ values are the codes used in the error element's type attribute. A code of 0
@@ -90,7 +90,7 @@ Imports System.Xml
                 strSave.Append("<error")
                 ' Type 0 is left out. On load a missing type is read as ERROR_INTERNAL, so an
                 ' error saved with type 0 makes loadImage throw.
-                If mvarerrorType <> 0 Then
+                If mvarerrorType <> ERROR_SUCCESS Then
                     strSave.Append(" type=""" & SharedFunctions.XMLFormat(CStr(mvarerrorType)) & """")
                 End If
 
