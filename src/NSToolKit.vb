@@ -27,8 +27,7 @@ Public Class NSToolKit
     Public Shared Function formatForXML(str As String) As String
         ' Shared, so NCXML can be built by hand without creating a toolkit instance or
         ' contacting the server.
-        Dim buf As String = SharedFunctions.XMLFormat(str)
-        Return buf
+        Return SharedFunctions.XMLFormat(str)
     End Function
     ''' <summary>
     ''' Nothing is set here, so the server name stays empty and every request throws
@@ -119,36 +118,31 @@ Public Class NSToolKit
 
     Public Function getRolloverJavaScript(path As String) As String
         Dim dpc As New DefaultPageCreator()
-        Dim buf As String = dpc.getRolloverJavaScript(path)
-        Return buf
+        Return dpc.getRolloverJavaScript(path)
     End Function
 
     Public Function getSVGJavaScript(path As String, includeSVGWeb As Boolean, forceFlash As Boolean, includeFakeSmil As Boolean, forceFakeSmil As Boolean) As String
         Dim dpc As New DefaultPageCreator()
-        Dim buf As String = dpc.getSVGJavaScript(path, includeSVGWeb, forceFlash, includeFakeSmil, forceFakeSmil)
-        Return buf
+        Return dpc.getSVGJavaScript(path, includeSVGWeb, forceFlash, includeFakeSmil, forceFakeSmil)
     End Function
 
     Public Function getSVGJavaScript(path As String, includeSVGWeb As Boolean, forceFlash As Boolean) As String
         Dim dpc As New DefaultPageCreator()
-        Dim buf As String = dpc.getSVGJavaScript(path, includeSVGWeb, forceFlash)
-        Return buf
+        Return dpc.getSVGJavaScript(path, includeSVGWeb, forceFlash)
     End Function
 
     Public Function getSVGJavaScript(path As String) As String
         Dim dpc As New DefaultPageCreator()
         ' Both flags are passed as false, so this call matches the three-argument overload
         ' with includeSVGWeb and forceFlash off.
-        Dim buf As String = dpc.getSVGJavaScript(path, false, false)
-        Return buf
+        Return dpc.getSVGJavaScript(path, false, false)
     End Function
 
     Public Function getRolloverJavaScript() As String
         Dim dpc As New DefaultPageCreator()
         ' A new DefaultPageCreator is made on each call, so no state carries over between
         ' these script helpers.
-        Dim buf As String = dpc.getRolloverJavaScript()
-        Return buf
+        Return dpc.getRolloverJavaScript()
     End Function
     ''' <summary>
     ''' Sets the indicator of a secure connection for the .NET Http Requester
@@ -342,7 +336,7 @@ Public Class NSToolKit
         Dim data As String = SharedFunctions.createPostData(variables)
         ' Only the length is logged. The post data can hold a whole NCXML payload from
         ' putDataCacheEntry.
-        logMessage("Query data Length: " & CStr(data.Length))
+        logMessage("Query data Length: " & data.Length)
 
         Try
             Dim requester As HttpRequester = New HttpRequester()

@@ -49,23 +49,19 @@ Public Class NSWebToolKit
     ''' a full page, and an empty return path, which means the configured path.
     ''' </summary>
     Public Function getChartAsImageAndMap(ByVal chartFile As String) As String
-        Dim s As String = getChartAsImageAndMap(chartFile, New Hashtable)
-        Return s
+        Return getChartAsImageAndMap(chartFile, New Hashtable)
     End Function
 
     Public Function getChartAsImageAndMap(ByVal chartFile As String, ByVal variables As Hashtable) As String
-        Dim s As String = getChartAsImageAndMap(chartFile, variables, ImageMapCreator.HREF_DEFAULT)
-        Return s
+        Return getChartAsImageAndMap(chartFile, variables, ImageMapCreator.HREF_DEFAULT)
     End Function
 
     Public Function getChartAsImageAndMap(ByVal chartFile As String, ByVal variables As Hashtable, ByVal defaultHref As String) As String
-        Dim s As String = getChartAsImageAndMap(chartFile, variables, defaultHref, False)
-        Return s
+        Return getChartAsImageAndMap(chartFile, variables, defaultHref, False)
     End Function
 
     Public Function getChartAsImageAndMap(ByVal chartFile As String, ByVal variables As Hashtable, ByVal defaultHref As String, ByVal fullPage As Boolean) As String
-        Dim s As String = getChartAsImageAndMap(chartFile, variables, defaultHref, fullPage, "")
-        Return s
+        Return getChartAsImageAndMap(chartFile, variables, defaultHref, fullPage, "")
     End Function
 
     Public Function getChartAsImageAndMap(ByVal chartFile As String, ByVal variables As Hashtable, ByVal defaultHref As String, ByVal fullPage As Boolean, ByVal imageReturnPath As String) As String
@@ -149,13 +145,11 @@ Public Class NSWebToolKit
     End Function
 
     Public Function getChartAsImageTag(ByVal chartFile As String) As String
-        Dim s As String = getChartAsImageTag(chartFile, New Hashtable)
-        Return s
+        Return getChartAsImageTag(chartFile, New Hashtable)
     End Function
 
     Public Function getChartAsImageTag(ByVal chartFile As String, ByVal variables As Hashtable) As String
-        Dim s As String = getChartAsImageTag(chartFile, variables, "")
-        Return s
+        Return getChartAsImageTag(chartFile, variables, "")
     End Function
 
     Public Function getChartAsImageTag(ByVal chartFile As String, ByVal variables As Hashtable, ByVal imageReturnPath As String) As String
