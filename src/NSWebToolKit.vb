@@ -288,15 +288,15 @@ Public Class NSWebToolKit
         End If
 
         Dim start As Integer
-        Dim length As Integer
+        Dim finish As Integer
         ' ChartSize = (400, 300); gives "400" for the width and " 300", with its leading
-        ' space, for the height. Here length holds the index of ")", not a length.
+        ' space, for the height.
         If source.IndexOf("ChartSize") > -1 Then
             start = source.IndexOf("ChartSize") + "ChartSize".Length
             start = source.IndexOf("=", start) + 1
             start = source.IndexOf("(", start) + 1
-            length = source.IndexOf(")", start)
-            Dim dims As String = source.Substring(start, length - start).Trim()
+            finish = source.IndexOf(")", start)
+            Dim dims As String = source.Substring(start, finish - start).Trim()
             Dim splitDims As String() = dims.Split(","c)
             If splitDims.Length > 0 Then
                 source = source.Replace(DefaultPageCreator.WIDTH_VAR, splitDims(0))
@@ -311,15 +311,15 @@ Public Class NSWebToolKit
         If source.IndexOf("ChartWidth") > -1 Then
             start = source.IndexOf("ChartWidth") + "ChartWidth".Length
             start = source.IndexOf("=", start) + 1
-            length = source.IndexOf(";", start)
-            Dim width As String = source.Substring(start, length - start).Trim()
+            finish = source.IndexOf(";", start)
+            Dim width As String = source.Substring(start, finish - start).Trim()
             source = source.Replace(DefaultPageCreator.WIDTH_VAR, width)
         End If
         If source.IndexOf("ChartHeight") > -1 Then
             start = source.IndexOf("ChartHeight") + "ChartHeight".Length
             start = source.IndexOf("=", start) + 1
-            length = source.IndexOf(";", start)
-            Dim height As String = source.Substring(start, length - start).Trim()
+            finish = source.IndexOf(";", start)
+            Dim height As String = source.Substring(start, finish - start).Trim()
             source = source.Replace(DefaultPageCreator.HEIGHT_VAR, height)
         End If
         Return source
